@@ -141,6 +141,7 @@ Namespace Presentation
 
                 Case "$DisconnectEvent"
                     Me.Disconnect()
+                    RaiseEvent OnDisconnect(True)
 
                 Case Else
                     Return (False)
@@ -165,8 +166,8 @@ Namespace Presentation
         Public Event ReadAsyncEvent As ReadResultEventHandler Implements ICommunicationRemote.ReadAsyncEvent
         Public Event WriteAsyncEvent As CommunicationResultEventHandler Implements ICommunicationRemote.WriteAsyncEvent
 
-        Private Event CreateEventCache(ByVal aMessageStream As CMessageStream) Implements ICommunicationRemote.CreateEventStream
-        Public Event OnDisconnect() Implements ICommunicationRemote.OnDisconnect
+        Private Event CreateEventCache(ByVal nSize As Integer) Implements ICommunicationRemote.CreateEventStream
+        Public Event OnDisconnect(ByVal bNotifyGUI As Boolean) Implements ICommunicationRemote.OnDisconnect
 
         ''' <summary>
         ''' Set this to a control to have the async events raised on that control's thread.
@@ -188,6 +189,65 @@ Namespace Presentation
         Private Delegate Sub readAsyncGroupDelegate(ByVal a_strItems As String())
         Private Delegate Sub readWriteCompleteDeviceAsyncDelegate(ByVal a_ProgressDelegate As ProgressDelegate)
         Private Delegate Sub writeAsyncGroupDelegate(ByVal a_strItems As String(), ByVal a_strValues As String())
+
+        ''' <summary>
+        ''' The calls below go to the attached stub through AsyncCompletedInvoke, each with a
+        ''' delegate bound on its first call.
+        ''' </summary>
+        Public Sub abortAllAsync() Implements ICommunicationRemote.abortAllAsync
+            Static aAbortAllAsyncThunk As New MethodInvoker(AddressOf m_Communication.abortAllAsync)
+            Me.AsyncCompletedInvoke(aAbortAllAsyncThunk, New Object() {}, Nothing)
+        End Sub
+
+        Public Sub readAsync(ByVal a_strItem As String) Implements ICommunicationRemote.readAsync
+            Static aReadAsyncThunk As New SubStringDelegate(AddressOf m_Communication.readAsync)
+            Me.AsyncCompletedInvoke(aReadAsyncThunk, New Object() {a_strItem}, Nothing)
+        End Sub
+
+        Public Sub readAsync(ByVal a_strRequestParameters() As String, ByVal a_strRequestParameterValues() As String, ByVal a_strItem As String) Implements ICommunicationRemote.readAsync
+            Static aReadAsync2Thunk As New readAsync2Delegate(AddressOf m_Communication.readAsync)
+            Me.AsyncCompletedInvoke(aReadAsync2Thunk, New Object() {a_strRequestParameters, a_strRequestParameterValues, a_strItem}, Nothing)
+        End Sub
+
+        Public Sub readAsyncGroup(ByVal a_strItems() As String) Implements ICommunicationRemote.readAsyncGroup
+            Static aReadAsyncGroupThunk As New readAsyncGroupDelegate(AddressOf m_Communication.readAsyncGroup)
+            Me.AsyncCompletedInvoke(aReadAsyncGroupThunk, New Object() {a_strItems}, Nothing)
+        End Sub
+
+        Public Sub readAsyncGroup(ByVal a_strRequestParameters() As String, ByVal a_strRequestParameterValues() As String, ByVal a_strItems() As String) Implements ICommunicationRemote.readAsyncGroup
+            Static aReadAsyncGroup2Thunk As New readAsyncGroup2Delegate(AddressOf m_Communication.readAsyncGroup)
+            Me.AsyncCompletedInvoke(aReadAsyncGroup2Thunk, New Object() {a_strRequestParameters, a_strRequestParameterValues, a_strItems}, Nothing)
+        End Sub
+
+        Public Sub readCompleteDeviceAsync(ByVal a_ProgressDelegate As ProgressDelegate) Implements ICommunicationRemote.readCompleteDeviceAsync
+            Static aReadCompleteDeviceAsyncThunk As New readWriteCompleteDeviceAsyncDelegate(AddressOf m_Communication.readCompleteDeviceAsync)
+            Me.AsyncCompletedInvoke(aReadCompleteDeviceAsyncThunk, New Object() {a_ProgressDelegate}, Nothing)
+        End Sub
+
+        Public Sub writeAsync(ByVal a_strItem As String, ByVal a_strValue As String) Implements ICommunicationRemote.writeAsync
+            Static aWriteAsyncThunk As New SubStringStringDelegate(AddressOf m_Communication.writeAsync)
+            Me.AsyncCompletedInvoke(aWriteAsyncThunk, New Object() {a_strItem, a_strValue}, Nothing)
+        End Sub
+
+        Public Sub writeAsyncGroup(ByVal a_strItems() As String, ByVal a_strValues() As String) Implements ICommunicationRemote.writeAsyncGroup
+            Static aWriteAsyncGroupThunk As New writeAsyncGroupDelegate(AddressOf m_Communication.writeAsyncGroup)
+            Me.AsyncCompletedInvoke(aWriteAsyncGroupThunk, New Object() {a_strItems, a_strValues}, Nothing)
+        End Sub
+
+        Public Sub writeCompleteDeviceAsync(ByVal a_ProgressDelegate As ProgressDelegate) Implements ICommunicationRemote.writeCompleteDeviceAsync
+            Static aWriteCompleteDeviceAsyncThunk As New readWriteCompleteDeviceAsyncDelegate(AddressOf m_Communication.writeCompleteDeviceAsync)
+            Me.AsyncCompletedInvoke(aWriteCompleteDeviceAsyncThunk, New Object() {a_ProgressDelegate}, Nothing)
+        End Sub
+
+        Public Function openConnection(ByVal anValidate As TValidateType) As Boolean Implements ICommunicationRemote.openConnection
+            Static aOpenConnectionThunk As New OpenConnectionDelegate(AddressOf m_Communication.openConnection)
+            Return CBool(Me.AsyncCompletedInvoke(aOpenConnectionThunk, New Object() {anValidate}, False))
+        End Function
+
+        Public Sub closeConnection() Implements ICommunicationRemote.closeConnection
+            Static aCloseConnectionThunk As New MethodInvoker(AddressOf m_Communication.closeConnection)
+            Me.AsyncCompletedInvoke(aCloseConnectionThunk, New Object() {}, Nothing)
+        End Sub
 
     End Class
 
