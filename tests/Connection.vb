@@ -5,7 +5,7 @@ Imports MIDETRA.DTM.PrivateFunctions
 Imports MIDETRA.DTM.Remoting
 
 ''' <summary>
-''' Joins the host stand-ins and the library as the example does: a channel whose root creates the
+''' Joins the host stand-ins and the library as the example does, with the example's private function: a channel whose root creates the
 ''' business stub of the host's function, and the presentation proxy connected to it.
 ''' </summary>
 Public Class Connection
@@ -21,23 +21,11 @@ Public Class Connection
         Environment = New Host.CAppEnvironment With {.AppPath = Path.GetDirectoryName(GetType(Connection).Assembly.Location), .Language = "de", .SystemTag = "TT-1", .UserLevel = 3, .Communication = Device}
         Args = {New Host.CArgument With {.Name = "A", .Value = "2", .DoubleValue = 2, .DefaultValue = "1"},
                 New Host.CArgument With {.Name = "B", .Value = "5", .DoubleValue = 5, .DefaultValue = "0"}}
-        HostFunction = New Host.CFunction(Path.GetFileName(GetType(Connection).Assembly.Location), "Twice", Args, Environment)
+        HostFunction = New Host.CFunction(Path.GetFileName(GetType(Example).Assembly.Location), "Twice", Args, Environment)
         Channel = New CRemoteChannel(astrChannelId, {New CRemoteStub.TItem(GetType(IFunctionDepend), Function(astrArgs) New Business.CRemoteFunctionDepend(HostFunction))})
         Proxy = New Presentation.CRemoteFunctionDepend(Channel)
         Proxy.CreateRemote()
     End Sub
-
-    ''' <summary>
-    ''' The private function: doubles each argument and returns their new sum.
-    ''' </summary>
-    Public Shared Function Twice(ByVal aArgs() As IFunctionArgumentEx, ByVal aEnvironment As IAppEnvironment) As Object
-        Dim dSum As Double = 0
-        For Each aArg As IFunctionArgumentEx In aArgs
-            aArg.DoubleValue = aArg.DoubleValue * 2
-            dSum += aArg.DoubleValue
-        Next
-        Return dSum
-    End Function
 
     ''' <summary>
     ''' Pumps this thread's messages until the condition holds or the time is up.
