@@ -154,10 +154,8 @@ Namespace Host
         Private m_PropertyStores As New Dictionary(Of String, CPropertyStore)
 
         Public Function GetPropertyStore(ByVal a_strName As String, ByVal a_bPersistent As Boolean) As IPropertyStore Implements IAppEnvironment.GetPropertyStore
-            SyncLock m_PropertyStores
-                If Not m_PropertyStores.ContainsKey(a_strName) Then m_PropertyStores(a_strName) = New CPropertyStore
-                Return m_PropertyStores(a_strName)
-            End SyncLock
+            If Not m_PropertyStores.ContainsKey(a_strName) Then m_PropertyStores(a_strName) = New CPropertyStore
+            Return m_PropertyStores(a_strName)
         End Function
 
         Public Function GetRawTable(ByVal a_strTableName As String) As String(,) Implements IAppEnvironment.GetRawTable
@@ -215,26 +213,18 @@ Namespace Host
         End Property
 
         Public Function AddListener(ByVal aReceiverId As String, ByVal aReceiver As DAsyncReceiver) As Boolean Implements IPropertyStore.AddListener
-            SyncLock m_Listeners
-                m_Listeners(aReceiverId) = aReceiver
-            End SyncLock
+            m_Listeners(aReceiverId) = aReceiver
             Return True
         End Function
 
         Public Sub Notify(ByVal aOriginatorId As String, ByVal aMsg As String) Implements IPropertyStore.Notify
-            Dim aListeners As KeyValuePair(Of String, DAsyncReceiver)()
-            SyncLock m_Listeners
-                aListeners = m_Listeners.ToArray()
-            End SyncLock
-            For Each aListener As KeyValuePair(Of String, DAsyncReceiver) In aListeners
+            For Each aListener As KeyValuePair(Of String, DAsyncReceiver) In m_Listeners.ToArray()
                 aListener.Value.Invoke(aOriginatorId, aListener.Key, aMsg)
             Next
         End Sub
 
         Public Sub RemoveListener(ByVal aReceiverId As String) Implements IPropertyStore.RemoveListener
-            SyncLock m_Listeners
-                m_Listeners.Remove(aReceiverId)
-            End SyncLock
+            m_Listeners.Remove(aReceiverId)
         End Sub
     End Class
 

@@ -15,19 +15,15 @@ Namespace MIDETRA.DTM.Remoting
         Private m_Entries As New Hashtable
 
         Public Sub Add(ByVal astrKey As String, ByVal aValue As Object)
-            SyncLock m_Entries
-                m_Entries(astrKey) = aValue
-            End SyncLock
+            m_Entries(astrKey) = aValue
         End Sub
 
         ''' <summary>
         ''' Copies all entries of the other stream and returns how many it copied.
         ''' </summary>
         Public Function Add(ByVal aStream As CMessageStream) As Integer
-            SyncLock aStream.m_Entries
-                Add(aStream.m_Entries)
-                Return aStream.m_Entries.Count
-            End SyncLock
+            Add(aStream.m_Entries)
+            Return aStream.m_Entries.Count
         End Function
 
         Public Sub Add(ByVal aEntries As IDictionary)
@@ -61,9 +57,7 @@ Namespace MIDETRA.DTM.Remoting
         End Property
 
         Public Sub Clear()
-            SyncLock m_Entries
-                m_Entries.Clear()
-            End SyncLock
+            m_Entries.Clear()
         End Sub
     End Class
 
