@@ -223,7 +223,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub ABatchIsRaisedOnlyWhenComplete()
+    Public Sub ABatchIsRaisedOnlyWhenCompleteAndALaterEventOnItsOwn()
         Dim aDevice As New CScriptedDevice
         Dim aConnection As New Connection("batch", aDevice)
         Dim aEvents As ConcurrentQueue(Of String) = Listen(Communication(aConnection))
@@ -233,6 +233,10 @@ Public Class JobTests
         aDevice.Read("Second")
         Assert.True(Connection.WaitFor(Function() aEvents.Count = 2))
         Assert.Equal({"read First=1", "read Second=1"}, aEvents)
+        aDevice.Read("Third")
+        Assert.True(Connection.WaitFor(Function() aEvents.Count = 3))
+        Assert.False(Connection.WaitFor(Function() aEvents.Count > 3, 300))
+        Assert.Equal({"read First=1", "read Second=1", "read Third=1"}, aEvents)
     End Sub
 
     <Fact>

@@ -58,8 +58,8 @@ Namespace Business
 
         Private Sub RaiseOnComplete()
             ' Called after each successfully packed event. With nSize = 3, events go to indices 0,
-            ' 1 and 2; after the third, m_nCount is 3 and the batch is raised. With no open batch
-            ' (m_nCount = -1, m_nSize = 0), an event is packed at index -1 and raised at once.
+            ' 1 and 2; after the third, m_nCount is 3 and the batch is raised. An event that comes
+            ' with no open batch opens a batch of one, so it is packed at index 0 and raised at once.
             m_nCount += 1
             If m_nCount < m_nSize Then Return
 
@@ -95,6 +95,7 @@ Namespace Business
         Private Sub m_Communication_ErrorAsyncEvent(ByVal a_args As MIDETRA.DTM.PrivateFunctions.ICommunicationItemEventArgs) Handles m_Communication.ErrorAsyncEvent
             ' A failed pack returns before RaiseOnComplete. It therefore does not count toward the
             ' batch size, and the batch waits for another event.
+            If m_nSize = 0 Then m_Communication_CreateEventStream(1)
             If PackArg(m_nCount, STMNTERRORASYNCEVENT, a_args, m_Stream) = False Then Return
             RaiseOnComplete()
         End Sub
@@ -102,12 +103,14 @@ Namespace Business
 
         Private Sub m_Communication_ReadAsyncEvent(ByVal a_args As MIDETRA.DTM.PrivateFunctions.IReadItemEventArgs) Handles m_Communication.ReadAsyncEvent
             ' As above, a read result that cannot be packed does not advance the batch.
+            If m_nSize = 0 Then m_Communication_CreateEventStream(1)
             If PackReadArg(m_nCount, a_args, m_Stream) = False Then Return
             RaiseOnComplete()
         End Sub
 
 
         Private Sub m_Communication_WriteAsyncEvent(ByVal a_args As MIDETRA.DTM.PrivateFunctions.ICommunicationItemEventArgs) Handles m_Communication.WriteAsyncEvent
+            If m_nSize = 0 Then m_Communication_CreateEventStream(1)
             If PackArg(m_nCount, STMNTWRITEASYNCEVENT, a_args, m_Stream) = False Then Return
             RaiseOnComplete()
         End Sub
