@@ -133,9 +133,10 @@ Public Class CRemoteFunctionDepend : Inherits CRemoteProxy : Implements IFunctio
     If pAttachedArgs Is Nothing Then
       Return Nothing
     End If
-    ' Every early Nothing return below leaves the attached arguments undetached. They are handed
-    ' back only after the value is extracted.
+    ' The arguments are handed back as soon as the function has run, so they go back also when
+    ' an early return below gives Nothing.
     Dim pRes As CProcessValue = Me.m_Function.Execute(pAttachedArgs, Me.m_Environment)
+    Me.DetachArgs(pAttachedArgs, astrClient)
     If Not pRes.DataType = TypeCode.Object Then
       Return Nothing
     End If
@@ -144,7 +145,6 @@ Public Class CRemoteFunctionDepend : Inherits CRemoteProxy : Implements IFunctio
     If Not CType(pRes, CVariantValue).GetValue(pValue) Then
       Return Nothing
     End If
-    Me.DetachArgs(pAttachedArgs, astrClient)
     Return pValue
   End Function
 
