@@ -166,7 +166,7 @@ Namespace Presentation
         Public Event ReadAsyncEvent As ReadResultEventHandler Implements ICommunicationRemote.ReadAsyncEvent
         Public Event WriteAsyncEvent As CommunicationResultEventHandler Implements ICommunicationRemote.WriteAsyncEvent
 
-        Private Event CreateEventCache(ByVal nSize As Integer) Implements ICommunicationRemote.CreateEventStream
+        Private Event CreateEventStream(ByVal nSize As Integer) Implements ICommunicationRemote.CreateEventStream
         Public Event OnDisconnect(ByVal bNotifyGUI As Boolean) Implements ICommunicationRemote.OnDisconnect
 
         ''' <summary>
