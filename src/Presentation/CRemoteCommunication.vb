@@ -42,15 +42,15 @@ Namespace Presentation
                     aMethod = aMessageStream.StringItem(CRemoteFormatter.StatementId(StmntIndex))
 
                     Select Case aMethod
-                        Case "$ErrorAsyncEvent"
+                        Case Business.CRemoteCommunication.STMNTERRORASYNCEVENT
                             Dim e As ICommunicationItemEventArgs = Business.CRemoteCommunication.UnpackArg(StmntIndex, aMessageStream)
                             RaiseEvent ErrorAsyncEvent(e)
 
-                        Case "$ReadAsyncEvent"
+                        Case Business.CRemoteCommunication.STMNTREADASYNCEVENT
                             Dim e As IReadItemEventArgs = Business.CRemoteCommunication.UnpackReadArg(StmntIndex, aMessageStream)
                             RaiseEvent ReadAsyncEvent(e)
 
-                        Case "$WriteAsyncEvent"
+                        Case Business.CRemoteCommunication.STMNTWRITEASYNCEVENT
                             Dim e As ICommunicationItemEventArgs = Business.CRemoteCommunication.UnpackArg(StmntIndex, aMessageStream)
                             RaiseEvent WriteAsyncEvent(e)
 
@@ -135,11 +135,11 @@ Namespace Presentation
 
         Public Overrides Function ProcessPackedRequest(ByVal aMessageStream As CMessageStream) As Boolean
             Select Case (aMessageStream.StringItem("$Method"))
-                Case "$RaiseEvents"
+                Case Business.CRemoteCommunication.MTDRAISEEVENTS
                     Static aAsyncRaiseEventsThunk As New ProcessPackedRequestDelegate(AddressOf Me.RaiseEvents)
                     Me.AsyncInvoke(aAsyncRaiseEventsThunk, New Object() {aMessageStream}, False)
 
-                Case "$DisconnectEvent"
+                Case Business.CRemoteCommunication.MTDDISCONNECTEVENT
                     Me.Disconnect()
                     RaiseEvent OnDisconnect(True)
 

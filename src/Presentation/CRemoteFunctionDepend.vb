@@ -53,13 +53,13 @@ Public Class CRemoteFunctionDepend : Inherits CRemoteProxy : Implements IFunctio
   Protected Overrides Function CreateWellKnownObjects() As Boolean
     m_Environment = CreateAppEnvironment()
     Dim pStream As New CPackedFormatter
-    pStream.Add("$Method", "$GetFunction")
+    pStream.Add("$Method", Business.CRemoteFunctionDepend.MTDGETFUNCTION)
     Return Me.ProcessStream(pStream)
   End Function
 
   Public Overrides Function ProcessPackedRequest(ByVal aMessageStream As CMessageStream) As Boolean
     Select Case aMessageStream.StringItem("$Method")
-      Case "$DetachArgs"
+      Case Business.CRemoteFunctionDepend.MTDDETACHARGS
         ' DetachArgs stores the arguments and client before sending, so these fields hold the
         ' values to pack.
         Return Business.CRemoteFunctionDepend.PackArgs(m_FuncArgs, m_strClient, aMessageStream)
@@ -70,11 +70,11 @@ Public Class CRemoteFunctionDepend : Inherits CRemoteProxy : Implements IFunctio
 
   Public Overrides Function ProcessPackedResponse(ByVal aMessageStream As CMessageStream) As Boolean
     Select Case aMessageStream.StringItem("$Method")
-      Case "$AttachArgs"
+      Case Business.CRemoteFunctionDepend.MTDATTACHARGS
         m_FuncArgs = Business.CRemoteFunctionDepend.UnpackArgs(aMessageStream, m_strClient)
         ' A failed unpack returns False, which makes AttachArgs return Nothing.
         Return m_FuncArgs IsNot Nothing
-      Case "$GetFunction"
+      Case Business.CRemoteFunctionDepend.MTDGETFUNCTION
         Dim pModuleName As String = aMessageStream.StringItem("ModuleName")
         Dim pFuncName As String = aMessageStream.StringItem("Name")
         Dim pAppPath As String = aMessageStream.StringItem("AppPath")
@@ -101,7 +101,7 @@ Public Class CRemoteFunctionDepend : Inherits CRemoteProxy : Implements IFunctio
 #Region "IFunctionDepend implementation"
   Public Function AttachArgs() As IFunctionArgumentEx() Implements IFunctionDepend.AttachArgs
     Dim pStream As New CPackedFormatter
-    pStream.Add("$Method", "$AttachArgs")
+    pStream.Add("$Method", Business.CRemoteFunctionDepend.MTDATTACHARGS)
     If Me.ProcessStream(pStream) Then
       Return m_FuncArgs
     End If
@@ -112,7 +112,7 @@ Public Class CRemoteFunctionDepend : Inherits CRemoteProxy : Implements IFunctio
     m_FuncArgs = aFuncArgs
     m_strClient = astrClient
     Dim pStream As New CPackedFormatter
-    pStream.Add("$Method", "$DetachArgs")
+    pStream.Add("$Method", Business.CRemoteFunctionDepend.MTDDETACHARGS)
     Me.ProcessStream(pStream)
   End Sub
 
